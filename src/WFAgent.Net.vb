@@ -222,6 +222,18 @@ Partial Public Class VBNetWFAgent
     '
     ' Helper methods below
     '
+    Public Sub AlterWorkflow(ByRef oWorkflowData As ACWorkflowData)
+        ' Sends the batch past Validation and Verification, which checks what Validation keyed:
+        ' to the first of the modules after the current one that is neither. When there is none
+        ' the route stays as it is.
+        For Each oModule In oWorkflowData.PossibleModules
+            If oModule.ID <> strVALIDATION_ID And oModule.ID <> strVERIFICATION_ID Then
+                oWorkflowData.NextModule = oModule
+                Return
+            End If
+        Next
+    End Sub
+
     Public Function GetMinimumConfidence(ByRef oBatchClassElement As ACDataElement) As Object
         ' Returns the batch class's stored confidence value as it is, or the default of 95
         ' when any lookup fails, such as when the custom storage string is absent. The caller
