@@ -2,7 +2,8 @@
 ''' Runs the agent as the host does: created by its ProgId, on workflow data made from a batch.
 ''' </summary>
 Public Class AgentTests
-    Private Const NOTE As String = "True Validation skipped because the automatic recognition confidence of all index fields for all documents is at least "
+    ' A document marked Indexed, with the note up to its minimum.
+    Private Const MARKED As String = "True Validation skipped because the automatic recognition confidence of all index fields for all documents is at least "
     Private m_oDocuments As List(Of XmlElement)
 
     ' A document with one automatically recognised index field for each confidence.
@@ -40,14 +41,14 @@ Public Class AgentTests
     <Fact>
     Public Sub FullyConfidentBatchIsIndexedAndSkipsValidationAndVerification()
         Assert.Equal("release.exe", Run(Batch({Document("97", "90"), Document("95")})))
-        Assert.Equal({NOTE & "90%", NOTE & "90%"}, Marks())
+        Assert.Equal({MARKED & "90%", MARKED & "90%"}, Marks())
     End Sub
 
     <Fact>
     Public Sub MixedBatchMarksOnlyConfidentDocumentsAndKeepsValidation()
         Dim oManual = <Document><IndexFields><IndexField Confidence="99" RecognitionType="1"/></IndexFields></Document>
         Assert.Equal("index.exe", Run(Batch({Document("97", "89"), oManual, Document("97")})))
-        Assert.Equal({" ", " ", NOTE & "90%"}, Marks())
+        Assert.Equal({" ", " ", MARKED & "90%"}, Marks())
     End Sub
 
     <Fact>
@@ -57,7 +58,7 @@ Public Class AgentTests
         Assert.Equal("085", New WFAgent.net.VBNetWFAgent().GetMinimumConfidence(oBatchClass))
 
         Assert.Equal("index.exe", Run(Batch({Document("95"), Document("94")}, Nothing)))
-        Assert.Equal({NOTE & "95%", " "}, Marks())
+        Assert.Equal({MARKED & "95%", " "}, Marks())
     End Sub
 
     <Fact>
@@ -67,7 +68,7 @@ Public Class AgentTests
             Assert.Equal({" "}, Marks())
         Next
         Assert.Equal("release.exe", Run(Batch({Document("97")}, sModule:="ACIRSA.exe")))
-        Assert.Equal({NOTE & "90%"}, Marks())
+        Assert.Equal({MARKED & "90%"}, Marks())
     End Sub
 
     <Fact>
