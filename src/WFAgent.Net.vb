@@ -89,6 +89,8 @@ Partial Public Class VBNetWFAgent
 
             ' there is only one batch class for building agents in the script
             ' "1" is used because the collection starts at 1
+            Marshal.ReleaseComObject(oBatchClassesACDataElement)
+            oBatchClassesACDataElement = Nothing
             oBatchClassesACDataElement = oBatchClassCollection.Item(1)
             '' Extract the minimum confidence value.  If there are no confidence values, the script returns the default confidence
             Dim lMinimumConfidence As Integer = CInt(GetMinimumConfidence(oBatchClassesACDataElement))
@@ -154,6 +156,10 @@ Partial Public Class VBNetWFAgent
                     oDocumentACDataElement.AttributeValue("Indexed") _
                         = True
                 End If
+                Marshal.ReleaseComObject(oIndexFieldACDataElementCollection)
+                oIndexFieldACDataElementCollection = Nothing
+                Marshal.ReleaseComObject(oIndexFieldsACDataElement)
+                oIndexFieldsACDataElement = Nothing
                 Marshal.ReleaseComObject(oDocumentACDataElement)
                 oDocumentACDataElement = Nothing
             Next

@@ -38,10 +38,20 @@ Public Class AgentTests
         Return m_oDocuments.Select(Function(d) d.GetAttribute("Indexed") & " " & d.GetAttribute("Note")).ToArray()
     End Function
 
+    ' How many of the stand-in's COM objects are still held.
+    Private Function Held() As Integer
+        Return GetType(ACWorkflowData).Assembly.GetType("Kofax.ACWFLib.ComObjects").GetField("Targets", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing).Count
+    End Function
+
     <Fact>
     Public Sub FullyConfidentBatchIsIndexedAndSkipsValidationAndVerification()
+        ' What earlier tests left to the finalizer is let go first, so only this run counts.
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
+        Dim lHeld = Held()
         Assert.Equal("release.exe", Run(Batch({Document("97", "90"), Document("95")})))
         Assert.Equal({MARKED & "90%", MARKED & "90%"}, Marks())
+        Assert.Equal(lHeld, Held())
     End Sub
 
     <Fact>
