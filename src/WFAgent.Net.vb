@@ -6,7 +6,7 @@ Imports Kofax.DBLiteOpt
 <ProgId("VBNetTst.VBNetWFAgent")> _
 <Guid("76F012CD-9B8A-483a-B3A8-2131A4519BC9")> _
 Partial Public Class VBNetWFAgent
-    Implements Kofax.ACWFLib.IACWorkflowAgent
+    Implements IACWorkflowAgent
     ''' <summary>
     ''' Only used during development stage
     ''' </summary> 
@@ -47,7 +47,7 @@ Partial Public Class VBNetWFAgent
     ''' fully confident document as indexed, and changes the batch's route only when every
     ''' document passes.
     ''' </summary>
-    Public Sub ProcessWorkflow(ByRef oWorkflowData As ACWorkflowData) Implements Global.Kofax.ACWFLib.IACWorkflowAgent.ProcessWorkflow
+    Public Sub ProcessWorkflow(ByRef oWorkflowData As ACWorkflowData) Implements IACWorkflowAgent.ProcessWorkflow
         Dim oDocumentsACDataElement As ACDataElement = Nothing
         Dim oDocumentACDataElement As ACDataElement = Nothing
         Dim oBatchACDataElement As ACDataElement = Nothing
