@@ -78,7 +78,7 @@ Partial Public Class VBNetWFAgent
             m_bAllDocumentsInBatchAreConfident = True
             m_bAllIndexFieldsInDocumentAreConfident = True
 
-            oSetupActiveBatchClassACDataElement = oWorkflowData.ExtractSetupACDataElement(0)
+            oSetupActiveBatchClassACDataElement = oWorkflowData.ExtractSetupACDataElement(lNO_HINTS)
             oRuntimeActiveBatchClassACDataElement = oWorkflowData.ExtractRuntimeACDataElement(2)
             oBatchACDataElement =
                 oRuntimeActiveBatchClassACDataElement.FindChildElementByName("Batch")
